@@ -98,6 +98,7 @@ Public Class BiometricClient
 
         '' Set initial resulta
         Dim result As Byte() = Nothing
+        _Error = Nothing
 
         '' Create list of templates
         Dim templateList As New List(Of NTemplate)
@@ -118,6 +119,7 @@ Public Class BiometricClient
             Dim generalizationStatus As NfeExtractionStatus = Nothing
             Dim retrainEventsCount As Integer = 0
             Dim generalized As NFRecord = extractor.Generalize(records, generalizationStatus, retrainEventsCount)
+            extractor.Dispose()
 
             '' Make result
             If Not generalized Is Nothing Then
@@ -175,6 +177,7 @@ Public Class BiometricClient
             '' Fire Event
             RaiseEvent CapturedCompleted(Me, EventArgs.Empty)
         End If
+        Task.Dispose()
     End Sub
 
     '' Static Interface

@@ -40,7 +40,10 @@ Namespace Neurotec.Biometrics
 					If status = NBiometricStatus.Ok AndAlso task.Operations.HasFlag(NBiometricOperations.CreateTemplate) Then status = CreateTemplate(subject, finger)
 					If status <> NBiometricStatus.Ok Then Return status
 				Next
-				If task.Operations.HasFlag(NBiometricOperations.Enroll) Then Enrolled(subject.Id) = subject.GetTemplate()
+				If task.Operations.HasFlag(NBiometricOperations.Enroll) Then
+					If Enrolled.ContainsKey(subject.Id) Then Return NBiometricStatus.DuplicateId
+					Enrolled(subject.Id) = subject.GetTemplate()
+				End If
 			Next
 			Return NBiometricStatus.Ok
 		End Function
@@ -87,9 +90,14 @@ Namespace Neurotec.Biometrics
 			Return If(results.Count > 0, NBiometricStatus.Ok, NBiometricStatus.MatchNotFound)
 		End Function
 
+		''' <summary>Removes every enrolled subject.</summary>
+		Public Sub Clear()
+			Enrolled.Clear()
+		End Sub
+
 		Public Sub Dispose()
 			_IsDisposed = True
-			Enrolled.Clear()
+			Clear()
 		End Sub
 	End Class
 End Namespace

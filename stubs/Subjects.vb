@@ -18,6 +18,7 @@ Namespace Neurotec.Biometrics
 		SourceNotFound
 		QualityCheckFailed
 		MatchNotFound
+		DuplicateId
 		InternalError
 	End Enum
 

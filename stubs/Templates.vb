@@ -81,5 +81,9 @@ Namespace Neurotec.Biometrics
 			status = NfeExtractionStatus.TemplateCreated
 			Return New NFRecord(CByte(records.Average(Function(r) r.G)), Enumerable.Range(0, NFRecord.FeatureCount).Select(Function(i) CByte(records.Average(Function(r) r.Features(i)))).ToArray())
 		End Function
+
+		''' <summary>The stand-in holds nothing to release.</summary>
+		Public Sub Dispose()
+		End Sub
 	End Class
 End Namespace

@@ -99,6 +99,12 @@ Public Class BiometricTests
 			Assert.False(matcher.PerformeMatch())
 			matcher.MatchingThresholdPercentage = 100
 			Assert.True(matcher.PerformeMatch())
+
+			matcher.ClearMatchingList()
+			matcher.AddTemplateToMatchingList("3", rings)
+			matcher.SetTemplateToMatch(straight)
+			Assert.True(matcher.PerformeMatch())
+			Assert.Equal("3", matcher.MatchingResult.Id)
 		End Using
 	End Sub
 
