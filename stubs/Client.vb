@@ -40,10 +40,7 @@ Namespace Neurotec.Biometrics
 					If status = NBiometricStatus.Ok AndAlso task.Operations.HasFlag(NBiometricOperations.CreateTemplate) Then status = CreateTemplate(subject, finger)
 					If status <> NBiometricStatus.Ok Then Return status
 				Next
-				If task.Operations.HasFlag(NBiometricOperations.Enroll) Then
-					If Enrolled.ContainsKey(subject.Id) Then Return NBiometricStatus.DuplicateId
-					Enrolled(subject.Id) = subject.GetTemplate()
-				End If
+				If task.Operations.HasFlag(NBiometricOperations.Enroll) AndAlso Not Enrolled.TryAdd(subject.Id, subject.GetTemplate()) Then Return NBiometricStatus.DuplicateId
 			Next
 			Return NBiometricStatus.Ok
 		End Function
