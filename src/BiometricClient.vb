@@ -46,7 +46,7 @@ Public Class BiometricClient
             .UseDeviceManager = True,
             .BiometricTypes = NBiometricType.Finger
         }
-        CType(Client, NBiometricEngine).Initialize()
+        Client.Initialize()
     End Sub
 
     '' Properties
@@ -112,7 +112,7 @@ Public Class BiometricClient
 
             ' Flattens the finger records of all templates in input order, so a template holding
             ' several records adds all of them.
-            Dim records = templateList.SelectMany(Function(t) t.Fingers.Records, Function(t, r) r).ToArray()
+            Dim records = templateList.SelectMany(Function(t) t.Fingers.Records).ToArray()
 
             '' Generalize a new template.
             Dim extractor = New NFExtractor()

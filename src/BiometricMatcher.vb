@@ -107,7 +107,7 @@ Public Class BiometricMatcher
 		' Converts the percentage into a score threshold of -12 * log10(rate). 0.01% gives rate
 		' 0.0001 and threshold 48. Values of 100% or more give 0. Zero or negative values are
 		' raised to Double.Epsilon, about 3880.
-		Me.Client.MatchingThreshold = Math.Max(0, CInt(Fix(Math.Round(-12 * Math.Log10(Math.Max(Double.Epsilon, Math.Min(1, MatchingThresholdPercentage / 100)))))))
+		Me.Client.MatchingThreshold = Math.Max(0, CInt(Math.Round(-12 * Math.Log10(Math.Max(Double.Epsilon, Math.Min(1, MatchingThresholdPercentage / 100))))))
 		' With no stored templates or an empty probe, nothing runs and the result is False.
 		If Me.Task.Subjects.Count > 0 AndAlso TemplateToMatch IsNot Nothing AndAlso TemplateToMatch.Length > 0 Then
 			' Enrolls the stored list into the emptied client, so Identify below searches those subjects only.
