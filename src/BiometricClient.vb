@@ -123,8 +123,7 @@ Public Class BiometricClient
 
             '' Make result
             If Not generalized Is Nothing Then
-                Dim template = New NTemplate(generalized.Save())
-                result = template.Save().ToArray()
+                result = New NTemplate(generalized.Save()).Save().ToArray()
             End If
 
         Catch ex As Exception
@@ -145,14 +144,12 @@ Public Class BiometricClient
         ' This runs on the callback thread, so CapturedCompleted is also raised on that thread,
         ' not on the caller's.
         Dim Task As NBiometricTask = Client.EndPerformTask(r)
-        Dim Status As NBiometricStatus = Task.Status
-        Dim _Subject As NSubject = Task.Subjects.FirstOrDefault()
 
         '' Check results
-        If Status = NBiometricStatus.Ok Then
+        If Task.Status = NBiometricStatus.Ok Then
             '' Set Model
 
-            Subject = _Subject
+            Subject = Task.Subjects.FirstOrDefault()
             SubjectFinger = Finger
 
             '' Set Error
@@ -189,8 +186,7 @@ Public Class BiometricClient
         Try
             Return New NTemplate(buffer)
         Catch ex As FormatException
-            Dim finger = New NFRecord(buffer)
-            Return New NTemplate(finger.Save())
+            Return New NTemplate(New NFRecord(buffer).Save())
         End Try
     End Function
 
@@ -206,9 +202,8 @@ Public Class BiometricClient
     End Function
 
     Public Shared Function GetGByTemplate(ByRef Template As Byte()) As Byte
-        Dim _template = GetTemplate(Template)
         ' Only the first finger record of the template is read.
-        Return _template.Fingers.Records.FirstOrDefault().G
+        Return GetTemplate(Template).Fingers.Records.FirstOrDefault().G
     End Function
 
     Private disposedValue As Boolean
