@@ -89,10 +89,10 @@ Public Class BiometricMatcher
 		' traced and skipped.
 		If Not String.IsNullOrWhiteSpace(TemplateId) AndAlso Template IsNot Nothing AndAlso Template.Count > 0 Then
 			Try
-				Dim nspm As Neurotec.Biometrics.NSubject = BiometricClient.GetSubjectByTemplate(Template)
+				Dim subject As Neurotec.Biometrics.NSubject = BiometricClient.GetSubjectByTemplate(Template)
 				' This id is what MatchingResult.Id reports on a match.
-				nspm.Id = TemplateId
-				Me.Task.Subjects.Add(nspm)
+				subject.Id = TemplateId
+				Me.Task.Subjects.Add(subject)
 			Catch ex As Exception
 				TraceManager.Current.TraceError(String.Format("Error parsering template id:{0} Error:{1}", TemplateId, ex.Message), 0)
 			End Try
@@ -114,11 +114,11 @@ Public Class BiometricMatcher
 			Me.Client.Clear()
 			Me.Client.PerformTask(Me.Task)
 			If Me.Task.Status = Neurotec.Biometrics.NBiometricStatus.Ok Then
-				Dim nspm As Neurotec.Biometrics.NSubject = BiometricClient.GetSubjectByTemplate(TemplateToMatch)
-				Dim status As Neurotec.Biometrics.NBiometricStatus = Me.Client.Identify(nspm)
+				Dim subject As Neurotec.Biometrics.NSubject = BiometricClient.GetSubjectByTemplate(TemplateToMatch)
+				Dim status As Neurotec.Biometrics.NBiometricStatus = Me.Client.Identify(subject)
 				If status = Neurotec.Biometrics.NBiometricStatus.Ok Then
-					Dim nmr As Neurotec.Biometrics.NMatchingResult = nspm.MatchingResults.FirstOrDefault()
-					Me._MatchingResult = New MatchingResult(nmr.Id, nmr.Score)
+					Dim result As Neurotec.Biometrics.NMatchingResult = subject.MatchingResults.FirstOrDefault()
+					Me._MatchingResult = New MatchingResult(result.Id, result.Score)
 				End If
 			Else
 				Me._Error = Me.Task.Error

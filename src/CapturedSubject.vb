@@ -7,7 +7,7 @@ Public Class CapturedSubject
 	Public Const EventsId As String = "55e9328f-5974-4de4-9124-0efc387a4f5b"
 	Private Subject As Neurotec.Biometrics.NSubject
 	Private Finger As Neurotec.Biometrics.NFinger
-	Private NTemplate As Neurotec.Biometrics.NTemplate
+	Private SubjectTemplate As Neurotec.Biometrics.NTemplate
 	Private _Image As Byte()
 	Private _Template As Byte()
 	Public ReadOnly Property Image As Byte()
@@ -36,7 +36,7 @@ Public Class CapturedSubject
 
 	Public ReadOnly Property G As Byte
 		Get
-			Return Me.NTemplate.Fingers.Records.FirstOrDefault().G
+			Return Me.SubjectTemplate.Fingers.Records.FirstOrDefault().G
 		End Get
 	End Property
 
@@ -45,7 +45,7 @@ Public Class CapturedSubject
 		Me.Subject = Subject
 		Me.Finger = Finger
 		' The template is taken once here, so Template and G reflect the subject at construction.
-		NTemplate = Me.Subject.GetTemplate()
+		SubjectTemplate = Me.Subject.GetTemplate()
 	End Sub
 
 	Private Function GetImage() As Byte()
@@ -53,7 +53,7 @@ Public Class CapturedSubject
 	End Function
 
 	Private Function GetTemplate() As Byte()
-		Return Me.NTemplate.Save().ToArray()
+		Return Me.SubjectTemplate.Save().ToArray()
 	End Function
 
 
